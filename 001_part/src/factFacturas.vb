@@ -240,7 +240,7 @@ Public Class factFacturas
             objDA.Fill(Me.Data)
             If Me.Data.Rows.Count > 0 Then
                 'Tomo solo el Primer NumFactura
-                NumFactura = ToEntero(Me.Data.Rows(0).Item("NumFactura").ToString)
+                Me.NumFactura = ToEntero(Me.Data.Rows(0).Item("NumFactura").ToString)
             End If
             GetFacturas = True
         Catch ex As SqlException

@@ -1,0 +1,23 @@
+''' <summary>What every test shares: the login, the catalog the test run loads and a Trace listener that keeps what OnError reports.</summary>
+Public Class Base
+    Public Const BD As String = "facturas_test"
+    Public Const Servidor As String = "127.0.0.1"
+
+    Public Class Rastro : Inherits TraceListener
+        Public ReadOnly Texto As New Text.StringBuilder
+        Public Overrides Sub Write(ByVal message As String)
+            Texto.Append(message)
+        End Sub
+        Public Overrides Sub WriteLine(ByVal message As String)
+            Texto.AppendLine(message)
+        End Sub
+    End Class
+
+    Protected ReadOnly Errores As New Rastro
+
+    Public Sub New()
+        factVariables.UserBD = "facturas"
+        factVariables.PassBD = "facturas"
+        Trace.Listeners.Add(Errores)
+    End Sub
+End Class
