@@ -1,5 +1,6 @@
 #!/usr/bin/env bash
-# Installs what the tests need, builds everything and runs every test project; fails when a test fails.
+# Installs what the tests need, starts PostgreSQL and the stand-ins, builds everything and runs every
+# test project; fails when a test fails.
 set -euo pipefail
 cd "$(dirname "$0")"
 export DOTNET_CLI_TELEMETRY_OPTOUT=1 DOTNET_NOLOGO=1
@@ -12,5 +13,8 @@ if [ ${#need[@]} -gt 0 ]; then
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${need[@]}"
 fi
+
+source stubs/start.sh facturas_test 001_part/tests/datos.sql
+trap 'kill $STANDIN_PID 2>/dev/null || true' EXIT
 
 dotnet test 001_part/tests/Tests.vbproj

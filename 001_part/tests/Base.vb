@@ -1,3 +1,5 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>What every test shares: the login, the catalog the test run loads and a Trace listener that keeps what OnError reports.</summary>
 Public Class Base
     Public Const BD As String = "facturas_test"

@@ -1,0 +1,25 @@
+Public Class SeriesTests : Inherits Base
+
+    <Fact>
+    Public Sub GetSeriesFactDevuelveTodasYCopiaLaPrimera()
+        Using Series As New factSeries(BD, Servidor)
+            Assert.True(Series.GetSeriesFact(-1, "-1"))
+            Assert.Equal(2, Series.DtResultados.Rows.Count)
+            Dim Fila = Series.DtResultados.Rows(0)
+            Assert.Equal("FAC120", Fila("DescripcionNumFactura"))
+            Assert.Equal(BD, Fila("BD"))
+            Assert.Equal(1, Series.NumSerie)
+            Assert.Equal("FAC ", Series.Descripcion)
+            Assert.Equal(120, Series.NumFacturaSerie)
+            Assert.Equal("A", Series.SerieE)
+            Assert.Equal("CFD", Series.MetodoFacturacionE)
+
+            Assert.True(Series.GetSeriesFact(2, "B"))
+            Assert.Equal(1, Series.DtResultados.Rows.Count)
+            Assert.Equal("ESP7", Series.DtResultados.Rows(0)("DescripcionNumFactura"))
+            Assert.True(Series.GetSeriesFact(2, "A"))
+            Assert.Equal(0, Series.DtResultados.Rows.Count)
+        End Using
+    End Sub
+
+End Class

@@ -1,0 +1,25 @@
+# Sourced by test.sh and the example: starts PostgreSQL, (re)creates the catalog named by $1 with the
+# invoicing database (001_part/sql), the electronic-invoicing stand-in (stubs/facturacion) and the
+# data files that follow, then builds and starts the SQL Server stand-in on 127.0.0.1:1433.
+# Sets STANDIN_PID; the caller stops it.
+catalog=$1; shift
+if ! command -v pg_ctlcluster >/dev/null || ! pg_lsclusters -h 2>/dev/null | grep -q .; then
+  apt-get update -qq
+  DEBIAN_FRONTEND=noninteractive apt-get install -y -qq postgresql
+fi
+cluster=$(pg_lsclusters -h | head -n 1)
+pg_ctlcluster $(echo "$cluster" | cut -d' ' -f1,2) start 2>/dev/null || true
+export PGPORT=$(echo "$cluster" | cut -d' ' -f3)
+runuser -u postgres -- psql -q -v ON_ERROR_STOP=1 <<SQL
+SELECT 'CREATE ROLE facturas LOGIN' WHERE NOT EXISTS (SELECT FROM pg_roles WHERE rolname = 'facturas') \gexec
+ALTER ROLE facturas PASSWORD 'facturas';
+DROP DATABASE IF EXISTS $catalog WITH (FORCE);
+CREATE DATABASE $catalog OWNER facturas;
+SQL
+for f in 001_part/sql/*.sql stubs/facturacion/*.sql "$@"; do
+  PGPASSWORD=facturas psql -q -h 127.0.0.1 -U facturas -d "$catalog" -v ON_ERROR_STOP=1 -f "$f" >/dev/null
+done
+dotnet build stubs/sqlserver/SqlServerStandIn.csproj -v q -nologo >/dev/null
+dotnet stubs/sqlserver/bin/Debug/net10.0/SqlServerStandIn.dll &
+STANDIN_PID=$!
+for _ in $(seq 50); do (echo >/dev/tcp/127.0.0.1/1433) 2>/dev/null && break; sleep 0.2; done
