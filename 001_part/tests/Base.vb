@@ -22,4 +22,12 @@ Public Class Base
         factVariables.PassBD = "facturas"
         Trace.Listeners.Add(Errores)
     End Sub
+
+    ''' <summary>A value straight from the catalog, for what no method of the library reads back.</summary>
+    Public Shared Function Escalar(ByVal Sql As String) As Object
+        Using Conn As New SqlClient.SqlConnection(String.Format("Data Source={0};Initial Catalog={1};User ID=facturas;Password=facturas", Servidor, BD))
+            Conn.Open()
+            Return New SqlClient.SqlCommand(Sql, Conn).ExecuteScalar
+        End Using
+    End Function
 End Class

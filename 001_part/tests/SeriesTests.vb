@@ -22,4 +22,24 @@ Public Class SeriesTests : Inherits Base
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SeriesDeFacturas()
+        Using Facturas As New factFacturas(BD, Servidor)
+            Dim Series = Facturas.BuscarSeries.Tables(0)
+            Assert.Equal({1, 2}, Series.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("NumSerie"))))
+            Assert.Equal(2, Facturas.ToNumSerie("B"))
+            Assert.Equal("A       120", Facturas.CargarSiguienteFactura(1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SeriesDeNotasDeCredito()
+        Using Facturas As New factFacturas(BD, Servidor)
+            Dim Series = Facturas.BuscarSeriesNC.Tables(0)
+            Assert.Equal("NC15", Series.Select("NumSerieNC = 1")(0)("NumNCSiguiente"))
+            Assert.Equal(2, Series.Rows.Count)
+            Assert.Equal(15, Facturas.CargarSiguienteNotaCredito(1))
+        End Using
+    End Sub
+
 End Class
