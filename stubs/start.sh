@@ -1,16 +1,22 @@
-# Sourced by test.sh and the example: starts PostgreSQL, (re)creates the catalog named by $1 with the
+# Sourced by test.sh and the example: installs the Debian packages that are missing (Mono for
+# 001_part, PostgreSQL), starts PostgreSQL, (re)creates the catalog named by $1 with the
 # invoicing database (001_part/sql), the electronic-invoicing stand-in (stubs/facturacion) and the
 # data files that follow, then builds and starts the SQL Server stand-in on 127.0.0.1:1433.
 # Sets STANDIN_PID; the caller stops it.
 catalog=$1; shift
-if ! command -v pg_ctlcluster >/dev/null || ! pg_lsclusters -h 2>/dev/null | grep -q .; then
+need=()
+for pkg in mono-devel libmono-system-web4.0-cil libmono-system-data4.0-cil postgresql; do
+  dpkg -s "$pkg" >/dev/null 2>&1 || need+=("$pkg")
+done
+if [ ${#need[@]} -gt 0 ]; then
   apt-get update -qq
-  DEBIAN_FRONTEND=noninteractive apt-get install -y -qq postgresql
+  DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${need[@]}"
 fi
 cluster=$(pg_lsclusters -h | head -n 1)
-pg_ctlcluster $(echo "$cluster" | cut -d' ' -f1,2) start 2>/dev/null || true
+pg_ctlcluster $(echo "$cluster" | cut -d' ' -f1,2) start >/dev/null 2>&1 || true
 export PGPORT=$(echo "$cluster" | cut -d' ' -f3)
 runuser -u postgres -- psql -q -v ON_ERROR_STOP=1 <<SQL
+SET client_min_messages = warning;
 SELECT 'CREATE ROLE facturas LOGIN' WHERE NOT EXISTS (SELECT FROM pg_roles WHERE rolname = 'facturas') \gexec
 ALTER ROLE facturas PASSWORD 'facturas';
 DROP DATABASE IF EXISTS $catalog WITH (FORCE);
