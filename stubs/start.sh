@@ -4,14 +4,7 @@
 # data files that follow, then builds and starts the SQL Server stand-in on 127.0.0.1:1433.
 # Sets STANDIN_PID; the caller stops it.
 catalog=$1; shift
-need=()
-for pkg in mono-devel libmono-system-web4.0-cil libmono-system-data4.0-cil postgresql; do
-  dpkg -s "$pkg" >/dev/null 2>&1 || need+=("$pkg")
-done
-if [ ${#need[@]} -gt 0 ]; then
-  apt-get update -qq
-  DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${need[@]}"
-fi
+bash stubs/install.sh mono-devel libmono-system-web4.0-cil libmono-system-data4.0-cil postgresql
 cluster=$(pg_lsclusters -h | head -n 1)
 pg_ctlcluster $(echo "$cluster" | cut -d' ' -f1,2) start >/dev/null 2>&1 || true
 export PGPORT=$(echo "$cluster" | cut -d' ' -f3)

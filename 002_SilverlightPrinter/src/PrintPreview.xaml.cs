@@ -125,7 +125,7 @@ namespace SilverlightPrinter
    
             if(FontName == "") FontName = DefaultFontName;
             if(FontSize <= 0) FontSize = DefaultFontSize;
-            font = new XFont(FontName, FontSize,XFontStyle.Regular, options);
+            font = new XFont(FontName, FontSize,XFontStyleEx.Regular, options);
 
         }
 
