@@ -254,7 +254,7 @@ class Session(TcpClient client)
             if (rpc) { reply.Token(0x79, BitConverter.GetBytes(0), false); reply.Done(0xFE, 0, 0); }
             else reply.Done(0xFD, (ushort)(reader.RecordsAffected >= 0 ? 0x10 : 0), Math.Max(0, reader.RecordsAffected));
         }
-        catch (Exception ex) when (ex is NpgsqlException or InvalidOperationException or NotSupportedException)
+        catch (Exception ex)
         {
             reply.Reset();
             reply.Error(50000, 16, ex.Message);
