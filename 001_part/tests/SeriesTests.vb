@@ -16,7 +16,8 @@ Public Class SeriesTests : Inherits Base
 
             Assert.True(Series.GetSeriesFact(2, "B"))
             Assert.Equal(1, Series.DtResultados.Rows.Count)
-            Assert.Equal("ESP7", Series.DtResultados.Rows(0)("DescripcionNumFactura"))
+            Assert.Equal(2, Series.NumSerie)
+            Assert.Equal("ESP", Series.Descripcion)
             Assert.True(Series.GetSeriesFact(2, "A"))
             Assert.Equal(0, Series.DtResultados.Rows.Count)
         End Using
