@@ -18,7 +18,7 @@ SQL
 for f in 001_part/sql/*.sql stubs/facturacion/*.sql "$@"; do
   PGPASSWORD=facturas psql -q -h 127.0.0.1 -U facturas -d "$catalog" -v ON_ERROR_STOP=1 -f "$f" >/dev/null
 done
-dotnet build stubs/sqlserver/SqlServerStandIn.csproj -v q -nologo >/dev/null
+dotnet build stubs/sqlserver/SqlServerStandIn.csproj -v q -nologo
 dotnet stubs/sqlserver/bin/Debug/net10.0/SqlServerStandIn.dll &
 STANDIN_PID=$!
 for _ in $(seq 50); do (echo >/dev/tcp/127.0.0.1/1433) 2>/dev/null && break; sleep 0.2; done
