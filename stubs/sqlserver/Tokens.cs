@@ -40,6 +40,7 @@ class Tokens
     public void Error(int number, byte severity, string message) =>
         Token(0xAA, [.. BitConverter.GetBytes(number), 1, severity, .. UsVarchar(message), .. BVarchar("STANDIN"), .. BVarchar(""), .. BitConverter.GetBytes(1)]);
 
+    // A column's TDS type; for INTN, its length (4 or 8) stands in its place.
     static byte TypeOf(Type t) =>
         t == typeof(long) ? (byte)8
         : t == typeof(int) || t == typeof(short) ? (byte)4
