@@ -51,14 +51,14 @@ DECLARE
     vNumFactura int := FE_ESP_RealizarFacturaEspecial($1, $2, $3, $4, $5, $6, $7);
     vMovs int[] := string_to_array(replace($8, ' ', ''), ',')::int[];
 BEGIN
+    UPDATE TMovs m SET NumFactura = vNumFactura, NumSerie = $3
+    WHERE m.NumMov = ANY (vMovs) AND m.NumFactura = 0 AND m.TipoMov = 2 AND m.NumPosCarga > 0 AND m.NumEmpresa IN ($1, 0);
     INSERT INTO TFacturasArticulos (NumFactura, NumSerie, Volumen, Descripcion, Precio, Monto, IEPS, TotalIEPS, TotalIVA)
     SELECT vNumFactura, $3, sum(m.Volumen), p.Descripcion, m.Precio, sum(m.Monto), m.IEPS, sum(m.Volumen) * m.IEPS,
            round(dbo.MontoIVA(sum(m.Monto), sum(m.Volumen), m.IEPS, localtimestamp), 2)
     FROM TMovs m JOIN TProductos p ON p.Producto = m.Producto
-    WHERE m.NumMov = ANY (vMovs) AND m.NumFactura = 0 AND m.TipoMov = 2 AND m.NumPosCarga > 0 AND m.NumEmpresa IN ($1, 0)
+    WHERE m.NumFactura = vNumFactura AND m.NumSerie = $3
     GROUP BY p.Descripcion, m.Precio, m.IEPS;
-    UPDATE TMovs m SET NumFactura = vNumFactura, NumSerie = $3
-    WHERE m.NumMov = ANY (vMovs) AND m.NumFactura = 0 AND m.TipoMov = 2 AND m.NumPosCarga > 0 AND m.NumEmpresa IN ($1, 0);
     RETURN FE_ESP_RealizarFacturaEspecialTransaccion(vNumFactura, $3, $9);
 END $$;
 

@@ -4,7 +4,7 @@ using BitMiracle.LibJpeg;
 
 namespace FluxJpeg.Core
 {
-    public enum ColorSpace { Gray, YCbCr, RGB }
+    public enum ColorSpace { RGB }
 
     public class ColorModel
     {
@@ -36,9 +36,7 @@ namespace FluxJpeg.Core.Encoder
                     for (int b = 0; b < bands; b++) row[x * bands + b] = image.Raster[b][x, y];
                 rows[y] = new SampleRow(row, image.Width, 8, (byte)bands);
             }
-            var space = image.ColorModel.colorspace == ColorSpace.Gray ? Colorspace.Grayscale
-                      : image.ColorModel.colorspace == ColorSpace.YCbCr ? Colorspace.YCbCr : Colorspace.RGB;
-            new JpegImage(rows, space).WriteJpeg(outStream, new CompressionParameters { Quality = quality });
+            new JpegImage(rows, Colorspace.RGB).WriteJpeg(outStream, new CompressionParameters { Quality = quality });
         }
     }
 }

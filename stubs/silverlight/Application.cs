@@ -27,7 +27,6 @@ namespace System.Windows
         public Application() => Current = this;
 
         internal void OnStartup() => Startup?.Invoke(this, new StartupEventArgs());
-        internal void OnExit() => Exit?.Invoke(this, EventArgs.Empty);
         internal bool OnUnhandledException(Exception ex)
         {
             var args = new ApplicationUnhandledExceptionEventArgs(ex, false);
@@ -70,7 +69,6 @@ namespace System.Windows
         public static void Start(Application app) => Guard(app.OnStartup);
         public static void Load() => Guard(() => (Application.Current.RootVisual as FrameworkElement)?.OnLoaded());
         public static void Unload() => Guard(() => (Application.Current.RootVisual as FrameworkElement)?.OnUnloaded());
-        public static void Exit() => Guard(Application.Current.OnExit);
 
         public static void RunDispatcher()
         {
