@@ -23,11 +23,15 @@ Public Class Base
         Trace.Listeners.Add(Errores)
     End Sub
 
-    ''' <summary>A value straight from the catalog, for what no method of the library reads back.</summary>
-    Public Shared Function Escalar(ByVal Sql As String) As Object
+    ''' <summary>A value straight from the catalog, for what no method of the library reads back; Valores are @p0, @p1 and so on.</summary>
+    Public Shared Function Escalar(ByVal Sql As String, ByVal ParamArray Valores() As Object) As Object
         Using Conn As New SqlClient.SqlConnection(String.Format("Data Source={0};Initial Catalog={1};User ID=facturas;Password=facturas", Servidor, BD))
             Conn.Open()
-            Return New SqlClient.SqlCommand(Sql, Conn).ExecuteScalar
+            Dim Comando As New SqlClient.SqlCommand(Sql, Conn)
+            For i As Integer = 0 To Valores.Length - 1
+                Comando.Parameters.AddWithValue("@p" & i, Valores(i))
+            Next
+            Return Comando.ExecuteScalar
         End Using
     End Function
 End Class

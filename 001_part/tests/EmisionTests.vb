@@ -71,7 +71,7 @@ Public Class EmisionTests : Inherits Base
             Dim Factura = Facturas.BuscarFacturaE(Facturas.NumFacturaE, "B")
             Assert.Equal("Servicio", Factura.Concepto)
             Assert.Equal({"Lavado", "Revision"}, Factura.ArticulosFactura.Select(Function(a) a.Descripcion))
-            Assert.Equal(18.56, Escalar("Select sum(TotalImpuesto) From TFacturasImpuestos Where NumSerie = 2 and NumFactura = " & Factura.NumFactura))
+            Assert.Equal(18.56, Escalar("Select sum(TotalImpuesto) From TFacturasImpuestos Where NumSerie = 2 and NumFactura = @p0", Factura.NumFactura))
         End Using
     End Sub
 
