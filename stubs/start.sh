@@ -5,9 +5,15 @@
 # Sets STANDIN_PID; the caller stops it.
 catalog=$1; shift
 bash stubs/install.sh mono-devel libmono-system-web4.0-cil libmono-system-data4.0-cil postgresql
-cluster=$(pg_lsclusters -h | head -n 1)
-pg_ctlcluster $(echo "$cluster" | cut -d' ' -f1,2) start >/dev/null 2>&1 || true
-export PGPORT=$(echo "$cluster" | cut -d' ' -f3)
+# The machine's first cluster (made where there is none) is started; one that won't start, such as one
+# left broken by a killed server, is made anew: it holds nothing but what this script loads.
+pg_lsclusters -h | grep -q . || pg_createcluster "$(ls /usr/lib/postgresql | sort -V | tail -n 1)" main >/dev/null
+read -r version name PGPORT _ <<< "$(pg_lsclusters -h | head -n 1)"
+export PGPORT
+if ! pg_ctlcluster "$version" "$name" start >/dev/null && ! pg_isready -q; then
+  pg_dropcluster --stop "$version" "$name"
+  pg_createcluster --start -p "$PGPORT" "$version" "$name" >/dev/null
+fi
 runuser -u postgres -- psql -q -v ON_ERROR_STOP=1 <<SQL
 SET client_min_messages = warning;
 SELECT 'CREATE ROLE facturas LOGIN' WHERE NOT EXISTS (SELECT FROM pg_roles WHERE rolname = 'facturas') \gexec
