@@ -18,7 +18,7 @@ CREATE TABLE TEmpresas (
     NumEmpresa int PRIMARY KEY, RazonSocial varchar(120) NOT NULL, RFC varchar(13) NOT NULL, Siglas varchar(20) NOT NULL DEFAULT '',
     Direccion varchar(120) NOT NULL DEFAULT '', Colonia varchar(60) NOT NULL DEFAULT '', Ciudad varchar(60) NOT NULL DEFAULT '',
     Estado int REFERENCES TEstados, CodigoPostal varchar(5) NOT NULL DEFAULT '', email varchar(120) NOT NULL DEFAULT '',
-    CodAccesoRem varchar(20) NOT NULL DEFAULT '');
+    CodAccesoRem varchar(44) NOT NULL DEFAULT '');
 
 CREATE TABLE TBitacora (
     NumBitacora serial PRIMARY KEY, NumUsuario int NOT NULL, NumEmpresa int NOT NULL, Descripcion varchar(200) NOT NULL,

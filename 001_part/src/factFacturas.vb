@@ -137,10 +137,12 @@ Public Class factFacturas
 
     Public Sub Commit()
         SqlTransacc.Commit()
+        SqlTransacc = Nothing
     End Sub
 
     Public Sub RollBack()
         SqlTransacc.Rollback()
+        SqlTransacc = Nothing
     End Sub
 
     Public Sub New(ByVal BD As String, ByVal Server As String)
@@ -344,6 +346,7 @@ Public Class factFacturas
                 End Select
             End With
         End If
+        Dr.Close()
 
         BuscarProducto = Respuesta
     End Function
@@ -495,6 +498,7 @@ Public Class factFacturas
         If Dr.Read Then
             Factura = Dr("Factura")
         End If
+        Dr.Close()
 
         CargarSiguienteFactura = Factura
     End Function
@@ -518,6 +522,7 @@ Public Class factFacturas
         If Dr.Read Then
             NumNotaCredito = Dr("NumNCSerie")
         End If
+        Dr.Close()
 
         CargarSiguienteNotaCredito = NumNotaCredito
     End Function
@@ -530,7 +535,7 @@ Public Class factFacturas
         End With
 
         agregarParametroDA("RFC", RFC, SqlDbType.VarChar)
-        agregarParametroDA("CodAccesoRem", CodAccesoRem, SqlDbType.VarChar)
+        agregarParametroDA("CodAccesoRem", HashContraseña(CodAccesoRem), SqlDbType.VarChar)
 
         Dim Dt As New DataSet
         Try
@@ -1260,7 +1265,7 @@ Public Class factFacturas
     Public Function CambiarContraseña(ByVal NumEmpresa As Integer, ByVal ContraseñaNueva As String) As Integer
         objCmd = New SqlCommand("Update TEmpresas Set CodAccesoRem = @CodAccesoRem Where NumEmpresa = " & NumEmpresa.ToString & " Insert Into TBitacora (NumUsuario, NumEmpresa, Descripcion) Values (0, " & NumEmpresa.ToString & ", 'Cambio Contraseña') ", Me.objConn)
         objCmd.CommandType = CommandType.Text
-        agregarParametroCOM("@CodAccesoRem", ContraseñaNueva.Trim, SqlDbType.VarChar)
+        agregarParametroCOM("@CodAccesoRem", HashContraseña(ContraseñaNueva.Trim), SqlDbType.VarChar)
 
         Dim Respuesta As Integer = 0
         Try

@@ -12,6 +12,17 @@ Public Module modFunciones
         Trace.TraceError("{0}: {1} {2} {3}", Origen, Mensaje, Detalle, Extra)
     End Sub
 
+    ''' <summary>
+    ''' A company's access code as TEmpresas keeps it and FE_AUTO_CargarEmpresas compares it: the Base64 of its
+    ''' SHA-256, never the code itself. An empty code, a company without one, stays empty.
+    ''' </summary>
+    Public Function HashContraseña(ByVal Contraseña As String) As String
+        If Contraseña = "" Then Return ""
+        Using Sha As Security.Cryptography.SHA256 = Security.Cryptography.SHA256.Create()
+            Return Convert.ToBase64String(Sha.ComputeHash(Text.Encoding.UTF8.GetBytes(Contraseña)))
+        End Using
+    End Function
+
     ''' <summary>The text of a DataRow cell as an Integer; text that holds no number gives 0.</summary>
     Public Function ToEntero(ByVal Texto As String) As Integer
         Dim Valor As Integer

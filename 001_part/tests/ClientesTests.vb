@@ -14,7 +14,13 @@ Public Class ClientesTests : Inherits Base
             Assert.Equal(0, Facturas.CambiarContraseña(2, " nueva "))
             Assert.Equal(1, Facturas.CargarEmpresas("FRA020202CD2", "nueva").Tables(0).Rows.Count)
             Assert.Equal(1, Escalar("Select count(*) From TBitacora Where NumEmpresa = 2 and Descripcion = 'Cambio Contraseña'"))
-            Assert.Equal(1, Facturas.CambiarContraseña(2, New String("x"c, 30)))
+            Assert.DoesNotContain("nueva", CStr(Escalar("Select CodAccesoRem From TEmpresas Where NumEmpresa = 2")))
+            Assert.Equal(0, Facturas.CambiarContraseña(2, ""))
+            Assert.Equal(1, Facturas.CargarEmpresas("FRA020202CD2").Tables(0).Rows.Count)
+        End Using
+        factVariables.PassBD = "otra"
+        Using Facturas As New factFacturas(BD, Servidor)
+            Assert.Equal(1, Facturas.CambiarContraseña(2, "nueva"))
         End Using
     End Sub
 

@@ -64,8 +64,6 @@ Public Class ConsultasTests : Inherits Base
             Assert.Equal(Descripcion, Producto.Descripcion)
             Assert.Equal(Precio, Producto.Precio)
             Assert.Equal(IEPS, Producto.IEPS)
-        End Using
-        Using Facturas As New factFacturas(BD, Servidor)
             Assert.False(Facturas.BuscarProducto("GAS LP").ENCONTRADO)
         End Using
     End Sub

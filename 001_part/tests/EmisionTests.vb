@@ -107,17 +107,16 @@ Public Class EmisionTests : Inherits Base
             Facturas.IniciaTransacSQL()
             Assert.True(Facturas.RealizarFactura(2, "4", 1, 5, 220D, 1, "", "Premium", 0))
             Facturas.RollBack()
-        End Using
-        Using Facturas As New factFacturas(BD, Servidor)
             Assert.True(Facturas.CargarTicket(4, 5))
             Assert.NotNull(Facturas.Movimiento)
             Facturas.IniciaTransacSQL()
             Assert.True(Facturas.RealizarFactura(2, "4", 1, 5, 220D, 1, "", "Premium", 0))
             Facturas.Commit()
-        End Using
-        Using Facturas As New factFacturas(BD, Servidor)
+            Facturas.IniciaTransacSQL()
+            Facturas.Movimiento = Nothing
             Assert.True(Facturas.CargarTicket(4, 5))
             Assert.Null(Facturas.Movimiento)
+            Facturas.Commit()
         End Using
     End Sub
 

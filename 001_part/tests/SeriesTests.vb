@@ -26,10 +26,10 @@ Public Class SeriesTests : Inherits Base
     <Fact>
     Public Sub SeriesDeFacturas()
         Using Facturas As New factFacturas(BD, Servidor)
+            Assert.Equal("A       120", Facturas.CargarSiguienteFactura(1))
             Dim Series = Facturas.BuscarSeries.Tables(0)
             Assert.Equal({1, 2}, Series.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("NumSerie"))))
             Assert.Equal(2, Facturas.ToNumSerie("B"))
-            Assert.Equal("A       120", Facturas.CargarSiguienteFactura(1))
         End Using
     End Sub
 
@@ -39,6 +39,7 @@ Public Class SeriesTests : Inherits Base
             Dim Series = Facturas.BuscarSeriesNC.Tables(0)
             Assert.Equal("NC15", Series.Select("NumSerieNC = 1")(0)("NumNCSiguiente"))
             Assert.Equal(2, Series.Rows.Count)
+            Assert.Equal(15, Facturas.CargarSiguienteNotaCredito(1))
             Assert.Equal(15, Facturas.CargarSiguienteNotaCredito(1))
         End Using
     End Sub

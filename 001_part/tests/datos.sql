@@ -2,8 +2,8 @@
 INSERT INTO TSeriesFact VALUES (1, 'FAC ', 120, 'A', 'CFD', ''), (2, 'ESP', 7, 'B', 'CFD', '');
 INSERT INTO TSeriesNC VALUES (1, 'NC', 'NC', 15), (2, 'NCE', 'D', 30);
 INSERT INTO TEmpresas (NumEmpresa, RazonSocial, RFC, Siglas, Estado, email, CodAccesoRem) VALUES
- (1, 'Transportes del Norte SA de CV', 'TNO010101AB1', 'TNO', 19, 'pagos@tno.mx', 'clave1'),
- (2, 'Fletes Rapidos SA', 'FRA020202CD2', 'FRA', 14, '', 'clave2');
+ (1, 'Transportes del Norte SA de CV', 'TNO010101AB1', 'TNO', 19, 'pagos@tno.mx', encode(sha256('clave1'), 'base64')),
+ (2, 'Fletes Rapidos SA', 'FRA020202CD2', 'FRA', 14, '', encode(sha256('clave2'), 'base64'));
 INSERT INTO TUsuarios VALUES (5, 'Juan Perez');
 INSERT INTO TProductos VALUES (1, '32011', 'MAGNA', 20.00), (2, '32012', 'PREMIUM', 22.00), (3, '34006', 'DIESEL', 21.50);
 INSERT INTO TMovs (NumMov, TipoMov, Producto, Volumen, Precio, Monto, IEPS, Fecha, NumPosCarga, NumEmpresa, NumUsuario, CodigoTicket) VALUES

@@ -1,7 +1,7 @@
 // Does the Silverlight host's part for App, and no more: starts it, draws on the root PrintPreview as the
 // page would, puts it on the page (the viewer gets the document) and takes it off again.
 // `Example FILE.pdf` writes the PDF that the viewer holds to FILE.pdf; with no file nothing is drawn, and
-// the page's script error from ReportErrorToDOM shows the error path.
+// the viewer gets one blank page.
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Media.Imaging;
@@ -31,9 +31,7 @@ if (args.Length > 0)
 
 SilverlightHost.Load();
 SilverlightHost.RunDispatcher();
+Console.WriteLine($"Páginas: {viewer.PageCount}");
 if (args.Length > 0)
-{
-    Console.WriteLine($"Páginas: {viewer.PageCount}");
     File.WriteAllBytes(args[0], viewer.Document);
-}
 SilverlightHost.Unload();

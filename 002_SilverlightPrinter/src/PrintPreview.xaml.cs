@@ -70,7 +70,9 @@ namespace SilverlightPrinter
         void PrintPreview_Loaded(object sender, RoutedEventArgs e)
         {
             // The document is saved in full and the stream closed before it is reopened for
-            // reading, so the viewer sees a complete file.
+            // reading, so the viewer sees a complete file. A document with no page yet gets a blank
+            // one, because PDFsharp saves no document without pages.
+            if(document.PageCount == 0) document.AddPage();
             using(IsolatedStorageFileStream stream = store.CreateFile(Filename))
             {
                 document.Save(stream);

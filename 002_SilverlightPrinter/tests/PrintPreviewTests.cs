@@ -96,9 +96,19 @@ public class PrintPreviewTests
     }
 
     [Fact]
-    public void LoadedWithNoPageIsHandledAndReportedToThePageOnceTheDispatcherRuns()
+    public void LoadedWithNoPageShowsABlankPage()
     {
         var (_, _, viewer) = Start();
+        SilverlightHost.Load();
+        SilverlightHost.Unload();
+        Assert.Equal(1, viewer.PageCount);
+    }
+
+    [Fact]
+    public void AnErrorInAHandlerIsHandledAndReportedToThePageOnceTheDispatcherRuns()
+    {
+        var (_, preview, _) = Start();
+        preview.Loaded += (sender, e) => throw new InvalidOperationException("Sin impresora");
         var page = new StringWriter();
         var console = Console.Error;
         Console.SetError(page);
@@ -113,7 +123,6 @@ public class PrintPreviewTests
             Console.SetError(console);
         }
         SilverlightHost.Unload();
-        Assert.Null(viewer.Document);
-        Assert.StartsWith("throw new Error(\"Unhandled Error in Silverlight Application Cannot save a PDF document with no pages.", page.ToString());
+        Assert.StartsWith("throw new Error(\"Unhandled Error in Silverlight Application Sin impresora", page.ToString());
     }
 }
