@@ -80,7 +80,6 @@ namespace SilverlightPrinter
 
             using(IsolatedStorageFileStream stream = store.OpenFile(Filename, System.IO.FileMode.Open ) )
             {
-                StreamReader sr = new StreamReader(stream);
                 C1PdfViewer1.LoadDocument(stream);
             }
 
@@ -221,9 +220,8 @@ namespace SilverlightPrinter
             // bytes are copied out.
             m.Seek(0, SeekOrigin.Begin);        //Reset the Reader
             byte[] b = new byte[m.Length];      //Create a Buffer
-            long ret = m.Read(b, 0, (int)m.Length); //Read the Byte from Stream
-            string base64 = Convert.ToBase64String(b, 0, b.Length); //Convert byte to Base64 string
-            return base64;
+            m.Read(b, 0, (int)m.Length); //Read the Byte from Stream
+            return Convert.ToBase64String(b, 0, b.Length); //Convert byte to Base64 string
         }
     }
 }
